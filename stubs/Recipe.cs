@@ -111,9 +111,10 @@ namespace Autodesk.Aec.Recipe.Utilities
             BlockReference typical = builder.GetNewReference();
             if (typical == null)
                 return PromptStatus.Error;
+            ComponentBuilderCurrentSpace currentSpace = new ComponentBuilderCurrentSpace(null);
             int placed = 0;
             for (Point3d? at; (at = Editor.GetPoint("Insertion point")) != null; placed++)
-                Place(new ComponentBuilderCurrentSpace(null), typical, at.Value);
+                Place(currentSpace, typical, at.Value);
             return placed > 0 ? PromptStatus.OK : PromptStatus.Cancel;
         }
 
@@ -124,9 +125,10 @@ namespace Autodesk.Aec.Recipe.Utilities
             PromptStatus status = GetStartAndEnd(typical, out start, out end);
             if (status != PromptStatus.OK)
                 return status;
+            ComponentBuilderCurrentSpace currentSpace = new ComponentBuilderCurrentSpace(null);
             double length = Distance(start, end), width = Width(typical);
             for (int i = 0; i < Math.Max(1, (int)Math.Floor(length / width)); i++)
-                Place(new ComponentBuilderCurrentSpace(null), typical, Along(start, end, i * width));
+                Place(currentSpace, typical, Along(start, end, i * width));
             return status;
         }
 
@@ -164,7 +166,7 @@ namespace Autodesk.Aec.Recipe.Utilities
 
         private static Point3d Along(Point3d start, Point3d end, double along)
         {
-            double f = along / Distance(start, end);
+            double length = Distance(start, end), f = length == 0 ? 0 : along / length;
             return new Point3d(start.X + f * (end.X - start.X), start.Y + f * (end.Y - start.Y), 0);
         }
 
