@@ -30,8 +30,8 @@ Public Module Module1
         Try
             MakeRectangle(rcpInfo, compBuilder, xSize, ySize, boolHatch, dbHeightFactor, strPosition)
         Catch ex As Exception
-            ' The exception is swallowed, so the placement step below still runs.
             compBuilder.Abort()
+            Throw
         Finally
             compBuilder.EndOrAbort()
         End Try
@@ -54,6 +54,7 @@ Public Module Module1
             Catch ex As Exception
                 compBuilderEnd.Abort()
                 compBuilderStart.Abort()
+                Throw
             Finally
                 compBuilderEnd.EndOrAbort()
                 compBuilderStart.EndOrAbort()

@@ -80,9 +80,10 @@ Public Class Class1Tests
     End Sub
 
     <Fact>
-    Public Sub AFailedRectangleIsAbortedAndItsPlacementAnswersError()
-        Assert.Empty(Draw("SIZE_X=4 SIZE_Y=0 jig=jigStamp hatch=true label/Position=Top label/HeightFactor=0.2", "0,0"))
+    Public Sub AFailedRectangleIsAbortedAndItsErrorReachesTheCallerBeforeAnyPlacement()
+        Assert.Throws(Of Autodesk.AutoCAD.Runtime.Exception)(Sub() Draw("SIZE_X=4 SIZE_Y=0 jig=jigStamp hatch=true label/Position=Top label/HeightFactor=0.2", "0,0"))
+        Assert.Empty(Host.CurrentSpace)
         Assert.Empty(Host.BlockDefinitions)
-        Assert.Equal(PromptStatus.Error, Recipe.ReturnStatus)
+        Assert.Equal(PromptStatus.None, Recipe.ReturnStatus)
     End Sub
 End Class

@@ -33,6 +33,7 @@ public class RectangleDrawing
 		catch
 		{
 			compBuilder.Abort();
+			throw;
 		}
 		finally
 		{
@@ -63,6 +64,7 @@ public class RectangleDrawing
 			{
 				compBuilderStart.Abort();
 				compBuilderEnd.Abort();
+				throw;
 			}
 			finally
 			{

@@ -84,10 +84,11 @@ public class RectangleDrawingTests
     }
 
     [Fact]
-    public void AFailedRectangleIsAbortedAndItsPlacementAnswersError()
+    public void AFailedRectangleIsAbortedAndItsErrorReachesTheCallerBeforeAnyPlacement()
     {
-        Assert.Empty(Draw("SIZE_X=4 SIZE_Y=0 jig=jigStamp hatch=true label/Position=Top label/HeightFactor=0.2", "0,0\n"));
+        Assert.Throws<Autodesk.AutoCAD.Runtime.Exception>(() => Draw("SIZE_X=4 SIZE_Y=0 jig=jigStamp hatch=true label/Position=Top label/HeightFactor=0.2", "0,0\n"));
+        Assert.Empty(Host.CurrentSpace);
         Assert.Empty(Host.BlockDefinitions);
-        Assert.Equal(PromptStatus.Error, Recipe.ReturnStatus);
+        Assert.Equal(PromptStatus.None, Recipe.ReturnStatus);
     }
 }
