@@ -70,7 +70,7 @@ namespace Autodesk.Aec.Recipe
                 Host.BlockDefinitions[name] = entities;
         }
 
-        public BlockReference GetNewReference() => aborted ? null : new BlockReference(new Point3d(0, 0, 0), name);
+        public BlockReference GetNewReference() => new BlockReference(new Point3d(0, 0, 0), name);
 
         public override void AddToDatabase(Entity entity) => entities.Add(entity);
     }
@@ -109,8 +109,6 @@ namespace Autodesk.Aec.Recipe.Utilities
         public static PromptStatus StampIt(ComponentBuilderBlockDefinition builder)
         {
             BlockReference typical = builder.GetNewReference();
-            if (typical == null)
-                return PromptStatus.Error;
             ComponentBuilderCurrentSpace currentSpace = new ComponentBuilderCurrentSpace(null);
             int placed = 0;
             for (Point3d? at; (at = Editor.GetPoint("Insertion point")) != null; placed++)
@@ -122,7 +120,7 @@ namespace Autodesk.Aec.Recipe.Utilities
         {
             BlockReference typical = builder.GetNewReference();
             Point3d start, end;
-            PromptStatus status = GetStartAndEnd(typical, out start, out end);
+            PromptStatus status = GetStartAndEnd(out start, out end);
             if (status != PromptStatus.OK)
                 return status;
             ComponentBuilderCurrentSpace currentSpace = new ComponentBuilderCurrentSpace(null);
@@ -135,7 +133,7 @@ namespace Autodesk.Aec.Recipe.Utilities
         public static PromptStatus Bookends(ComponentBuilderCurrentSpace currentSpace, BlockReference startPiece, BlockReference endPiece, BlockReference typical, bool flag)
         {
             Point3d start, end;
-            PromptStatus status = GetStartAndEnd(startPiece == null || endPiece == null ? null : typical, out start, out end);
+            PromptStatus status = GetStartAndEnd(out start, out end);
             if (status != PromptStatus.OK)
                 return status;
             Place(currentSpace, startPiece, start);
@@ -146,11 +144,9 @@ namespace Autodesk.Aec.Recipe.Utilities
             return status;
         }
 
-        private static PromptStatus GetStartAndEnd(BlockReference typical, out Point3d start, out Point3d end)
+        private static PromptStatus GetStartAndEnd(out Point3d start, out Point3d end)
         {
             start = end = default(Point3d);
-            if (typical == null)
-                return PromptStatus.Error;
             Point3d? first = Editor.GetPoint("Start point"), second = first == null ? null : Editor.GetPoint("End point");
             if (second == null)
                 return PromptStatus.Cancel;
