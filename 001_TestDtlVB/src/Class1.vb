@@ -43,27 +43,25 @@ Public Module Module1
         ElseIf stringJig = "jigArray" Then
             Recipe.ReturnStatus = JigUtilities.LinearArrayIt(compBuilder)
         ElseIf stringJig = "jigBookends" Then
-            Dim compBuilderEnd As New ComponentBuilderBlockDefinition(rcpInfo)
-            compBuilderEnd.Start()
             Dim compBuilderStart As New ComponentBuilderBlockDefinition(rcpInfo)
             compBuilderStart.Start()
+            Dim compBuilderEnd As New ComponentBuilderBlockDefinition(rcpInfo)
+            compBuilderEnd.Start()
             Try
-                ' compBuilderEnd goes into the parameter named compBuilderStart, so it receives
-                ' the right-half outline, and compBuilderStart receives the left half.
-                MakeRectangleBookends(rcpInfo, compBuilderEnd, compBuilderStart, xSize, ySize, boolHatch)
+                MakeRectangleBookends(rcpInfo, compBuilderStart, compBuilderEnd, xSize, ySize, boolHatch)
             Catch ex As Exception
-                compBuilderEnd.Abort()
                 compBuilderStart.Abort()
+                compBuilderEnd.Abort()
                 Throw
             Finally
-                compBuilderEnd.EndOrAbort()
                 compBuilderStart.EndOrAbort()
+                compBuilderEnd.EndOrAbort()
             End Try
             Dim brefTypical As BlockReference = compBuilder.GetNewReference()
-            Dim brefEnd As BlockReference = compBuilderEnd.GetNewReference()
             Dim brefStart As BlockReference = compBuilderStart.GetNewReference()
+            Dim brefEnd As BlockReference = compBuilderEnd.GetNewReference()
             Dim currComp As New ComponentBuilderCurrentSpace(rcpInfo)
-            Recipe.ReturnStatus = JigUtilities.Bookends(currComp, brefEnd, brefStart, brefTypical, False)
+            Recipe.ReturnStatus = JigUtilities.Bookends(currComp, brefStart, brefEnd, brefTypical, False)
         End If
     End Sub
 
