@@ -156,14 +156,14 @@ public class RectangleDrawing
 		pointsOutline.Add(new Point2d(3*x/4.0, y/2.0));
 		pointsOutline.Add(new Point2d(x/2.0, 0.0));
 
-		Point2dCollection pointsShapeFront = new Point2dCollection();
-		pointsShapeFront.Add(new Point2d(x/2.0, 0.0));
-		pointsShapeFront.Add(new Point2d(0.0, 0.0));
-		pointsShapeFront.Add(new Point2d(0.0,y));
-		pointsShapeFront.Add(new Point2d(x/2.0, y));
-		pointsShapeFront.Add(new Point2d(x/4.0, y/2.0));
-		pointsShapeFront.Add(new Point2d(3*x/4.0, y/2.0));
-		pointsShapeFront.Add(new Point2d(x/2.0, 0.0));
+		Point2dCollection pointsShapeBack = new Point2dCollection();
+		pointsShapeBack.Add(new Point2d(x/2.0, 0.0));
+		pointsShapeBack.Add(new Point2d(0.0, 0.0));
+		pointsShapeBack.Add(new Point2d(0.0,y));
+		pointsShapeBack.Add(new Point2d(x/2.0, y));
+		pointsShapeBack.Add(new Point2d(x/4.0, y/2.0));
+		pointsShapeBack.Add(new Point2d(3*x/4.0, y/2.0));
+		pointsShapeBack.Add(new Point2d(x/2.0, 0.0));
 
 		Point2dCollection pointsCutterHorizFront = new Point2dCollection();
 		pointsCutterHorizFront.Add(new Point2d(x/4.0, -y/2.0));
@@ -205,7 +205,7 @@ public class RectangleDrawing
 
 		Polyline polyBack = new Polyline();
 		compBuilderEnd.SetToDefaultProperties(polyBack);
-		compBuilderEnd.AddPolyline(polyBack, pointsShapeFront, true);
+		compBuilderEnd.AddPolyline(polyBack, pointsShapeBack, true);
 		if(bHatch)
 		{
 			Hatch hatchBack = new Hatch();
